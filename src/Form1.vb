@@ -120,7 +120,7 @@ Public Class Form1
                            ReDim arrByte(numBase)
                            'Acquire address information.
                            APDDM.CopyMemory(arrByte, BasePoint, pdwSize)
-                           APDDM.CopyMemory(ValByte, addrData, pdwSize)
+                           APDDM.CopyMemory(ValByte, addrData, dataSize)
                            ' Scans every entry and keeps the last index whose value equals the
                            ' current bin; with no match, SourceIndex stays 0, so the first name
                            ' is selected.
@@ -134,7 +134,7 @@ Public Class Form1
                            ReDim arrInt16(numBase)
                            'Acquire address information.
                            APDDM.CopyMemory(arrInt16, BasePoint, pdwSize)
-                           APDDM.CopyMemory(ValMem, addrData, pdwSize)
+                           APDDM.CopyMemory(ValMem, addrData, dataSize)
                            For i = 0 To numBase - 1
                                If ValMem(0) = arrInt16(i) Then
                                    SourceIndex = i
@@ -145,7 +145,7 @@ Public Class Form1
                            ReDim arrInt32(numBase)
                            'Acquire address information.
                            APDDM.CopyMemory(arrInt32, BasePoint, pdwSize)
-                           APDDM.CopyMemory(ValInt, addrData, pdwSize)
+                           APDDM.CopyMemory(ValInt, addrData, dataSize)
                            For i = 0 To numBase - 1
                                If ValInt(0) = arrInt32(i) Then
                                    SourceIndex = i
@@ -164,7 +164,7 @@ Public Class Form1
                            ReDim bytData(48)
                            ' Slot i starts i times 48 bytes after the first name; for example,
                            ' the third name (i = 2) begins 96 bytes past pdwParam.
-                           APDDM.CopyMemory(bytData, CType(pdwParam + (i * varDataSize), VariantType), varDataSize)
+                           APDDM.CopyMemory(bytData, New IntPtr(pdwParam + i * varDataSize), varDataSize)
                            ' Decodes the whole slot as UTF-16, so a 48-byte slot holds up to 24
                            ' characters, and any trailing zero bytes are decoded along with the
                            ' name.
