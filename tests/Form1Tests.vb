@@ -20,11 +20,14 @@ Public Class Form1Tests
         Environment.SetEnvironmentVariable("EAPDM32_PRINTERS", listPath)
     End Sub
 
-    Private Shared Sub OnFormThread(body As Action)
+    ''' <summary>Creates Form1 on a thread of its own, runs body with it and disposes it.</summary>
+    Private Shared Sub WithForm(body As Action(Of Form1))
         Dim failure As Exception = Nothing
         Dim worker As New Threading.Thread(Sub()
                                                Try
-                                                   body()
+                                                   Using form As New Form1
+                                                       body(form)
+                                                   End Using
                                                Catch ex As Exception
                                                    failure = ex
                                                End Try
@@ -61,15 +64,13 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub Start_ShowsTheFormWithItsControls()
-        OnFormThread(Sub()
-                         Using form As New Form1
-                             Assert.Empty(MessagesWhile(AddressOf form.Show))
-                             Assert.True(form.Visible)
-                             Assert.True(Find(Of ComboBox)(form, "ddlSource").Visible)
-                             Assert.Equal("Print", Find(Of Button)(form, "cmdPrint").Text)
-                             Assert.Equal("Close", Find(Of Button)(form, "cmdClose").Text)
-                         End Using
-                     End Sub)
+        WithForm(Sub(form)
+                     Assert.Empty(MessagesWhile(AddressOf form.Show))
+                     Assert.True(form.Visible)
+                     Assert.True(Find(Of ComboBox)(form, "ddlSource").Visible)
+                     Assert.Equal("Print", Find(Of Button)(form, "cmdPrint").Text)
+                     Assert.Equal("Close", Find(Of Button)(form, "cmdClose").Text)
+                 End Sub)
     End Sub
 
     <Theory>
@@ -78,13 +79,11 @@ Public Class Form1Tests
     <InlineData(4)>
     Public Sub Load_ListsTheSourcesInOrderWithTheCurrentOneSelected(width As Integer)
         UsePrinterList(width)
-        OnFormThread(Sub()
-                         Using form As New Form1
-                             Assert.Empty(MessagesWhile(AddressOf form.Show))
-                             Assert.Equal({"Roll Paper", "Slip", "Validation"}, SourceNames(form))
-                             Assert.Equal(1, Find(Of ComboBox)(form, "ddlSource").SelectedIndex)
-                         End Using
-                     End Sub)
+        WithForm(Sub(form)
+                     Assert.Empty(MessagesWhile(AddressOf form.Show))
+                     Assert.Equal({"Roll Paper", "Slip", "Validation"}, SourceNames(form))
+                     Assert.Equal(1, Find(Of ComboBox)(form, "ddlSource").SelectedIndex)
+                 End Sub)
     End Sub
 
     ''' <summary>
@@ -102,15 +101,13 @@ Public Class Form1Tests
         Dim logPath = listPath & ".log"
         Environment.SetEnvironmentVariable("EAPDM32_LOG", logPath)
         Try
-            OnFormThread(Sub()
-                             Using form As New Form1
-                                 form.Show()
-                                 Find(Of ComboBox)(form, "ddlSource").SelectedIndex = 2
-                                 Assert.Empty(MessagesWhile(AddressOf Find(Of Button)(form, "cmdPrint").PerformClick))
-                                 Dim document = DirectCast(GetType(Form1).GetProperty("pdPrint", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form), PrintDocument)
-                                 Assert.Equal(printerName, document.PrinterSettings.PrinterName)
-                             End Using
-                         End Sub)
+            WithForm(Sub(form)
+                         form.Show()
+                         Find(Of ComboBox)(form, "ddlSource").SelectedIndex = 2
+                         Assert.Empty(MessagesWhile(AddressOf Find(Of Button)(form, "cmdPrint").PerformClick))
+                         Dim document = DirectCast(GetType(Form1).GetProperty("pdPrint", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form), PrintDocument)
+                         Assert.Equal(printerName, document.PrinterSettings.PrinterName)
+                     End Sub)
             Assert.Equal({printerName & vbTab & "12"}, File.ReadAllLines(logPath))
         Finally
             Environment.SetEnvironmentVariable("EAPDM32_LOG", Nothing)
@@ -131,12 +128,11 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub Close_ClosesTheForm()
-        OnFormThread(Sub()
-                         Dim form As New Form1
-                         form.Show()
-                         Find(Of Button)(form, "cmdClose").PerformClick()
-                         Assert.True(form.IsDisposed)
-                     End Sub)
+        WithForm(Sub(form)
+                     form.Show()
+                     Find(Of Button)(form, "cmdClose").PerformClick()
+                     Assert.True(form.IsDisposed)
+                 End Sub)
     End Sub
 
     <Theory>
@@ -145,12 +141,10 @@ Public Class Form1Tests
     Public Sub Load_WithoutThePrinter_ShowsTheError(listMissing As Boolean)
         UsePrinterList(2, "Another Printer")
         If listMissing Then File.Delete(listPath)
-        OnFormThread(Sub()
-                         Using form As New Form1
-                             Assert.Equal({ERROR_MESSAGE}, MessagesWhile(AddressOf form.Show))
-                             Assert.Empty(SourceNames(form))
-                         End Using
-                     End Sub)
+        WithForm(Sub(form)
+                     Assert.Equal({ERROR_MESSAGE}, MessagesWhile(AddressOf form.Show))
+                     Assert.Empty(SourceNames(form))
+                 End Sub)
     End Sub
 
     <Theory>
@@ -158,13 +152,11 @@ Public Class Form1Tests
     <InlineData(True)>
     Public Sub Print_WithoutThePrinter_ShowsTheError(listMissing As Boolean)
         UsePrinterList(2)
-        OnFormThread(Sub()
-                         Using form As New Form1
-                             form.Show()
-                             UsePrinterList(2, "Another Printer")
-                             If listMissing Then File.Delete(listPath)
-                             Assert.Equal({ERROR_MESSAGE}, MessagesWhile(AddressOf Find(Of Button)(form, "cmdPrint").PerformClick))
-                         End Using
-                     End Sub)
+        WithForm(Sub(form)
+                     form.Show()
+                     UsePrinterList(2, "Another Printer")
+                     If listMissing Then File.Delete(listPath)
+                     Assert.Equal({ERROR_MESSAGE}, MessagesWhile(AddressOf Find(Of Button)(form, "cmdPrint").PerformClick))
+                 End Sub)
     End Sub
 End Class
