@@ -152,10 +152,10 @@ static int load_printer(const char *name, Session *s)
         } else if (found && !strncmp(line, "source=", 7)) {
             char *rest;
             long v = strtol(line + 7, &rest, 10);
-            if (s->count == MAX_SOURCES || (s->width != 1 && s->width != 2 && s->width != 4))
+            if (s->count == MAX_SOURCES || (s->width != 1 && s->width != 2 && s->width != 4)) {
                 found = -1;
-            if (found < 0)
                 break;
+            }
             put_value(s->values + s->count * s->width, s->width, v);
             to_slot(rest + strspn(rest, " \t"), s->names + s->count * NAME_SLOT);
             s->count++;
