@@ -30,7 +30,7 @@ Private Const CCFORMNAME As Integer = 32
 ' Structure
 
     ''' <summary>LPDEVMODEW ="DEVMODE struct" in unicode</summary>
-    Public Structure LPDEVMODEW
+    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)> Public Structure LPDEVMODEW
         ''' <summary>
         ''' Marshalled inline as a 32-element array; structure members are laid out sequentially
         ''' in declaration order, so their order and types must follow the native DEVMODE for
@@ -252,7 +252,7 @@ Public Const APD_DM_CUT_ABLE As Integer = (&H101)
     ''' <param name="Source">Copy Source</param>
     ''' <param name="Length">Copied bytes number</param>
     ''' <remarks></remarks>
-    <DllImport("kernel32", EntryPoint:="RtlMoveMemory", SetLastError:=True)> Public Overloads Shared Sub CopyMemory(ByVal Destination() As Int16, ByVal Source As IntPtr, ByVal Length As Long)
+    <DllImport("kernel32", EntryPoint:="RtlMoveMemory", SetLastError:=True)> Public Overloads Shared Sub CopyMemory(ByVal Destination() As Int16, ByVal Source As IntPtr, ByVal Length As IntPtr)
     End Sub
 
     ''' <summary>CopyMemory ( Copy destination = Int32() )</summary>
@@ -260,7 +260,7 @@ Public Const APD_DM_CUT_ABLE As Integer = (&H101)
     ''' <param name="Source">Copy Source</param>
     ''' <param name="Length">Copied bytes number</param>
     ''' <remarks></remarks>
-    <DllImport("kernel32", EntryPoint:="RtlMoveMemory", SetLastError:=True)> Public Overloads Shared Sub CopyMemory(ByVal Destination() As Int32, ByVal Source As IntPtr, ByVal Length As Long)
+    <DllImport("kernel32", EntryPoint:="RtlMoveMemory", SetLastError:=True)> Public Overloads Shared Sub CopyMemory(ByVal Destination() As Int32, ByVal Source As IntPtr, ByVal Length As IntPtr)
     End Sub
 
     ''' <summary>CopyMemory ( Copy destination = Byte() )</summary>
@@ -268,7 +268,7 @@ Public Const APD_DM_CUT_ABLE As Integer = (&H101)
     ''' <param name="Source">Copy Source</param>
     ''' <param name="Length">Copied bytes number</param>
     ''' <remarks></remarks>
-    <DllImport("kernel32", EntryPoint:="RtlMoveMemory", SetLastError:=True)> Public Overloads Shared Sub CopyMemory(ByVal Destination() As Byte, ByVal Source As IntPtr, ByVal Length As Long)
+    <DllImport("kernel32", EntryPoint:="RtlMoveMemory", SetLastError:=True)> Public Overloads Shared Sub CopyMemory(ByVal Destination() As Byte, ByVal Source As IntPtr, ByVal Length As IntPtr)
     End Sub
 
     ''' <summary>CopyMemory ( Copy destination = Byte() )</summary>
@@ -276,6 +276,6 @@ Public Const APD_DM_CUT_ABLE As Integer = (&H101)
     ''' <param name="Source">Copy Source</param>
     ''' <param name="Length">Copied bytes number</param>
     ''' <remarks></remarks>
-    <DllImport("kernel32", EntryPoint:="RtlMoveMemory", SetLastError:=True)> Public Overloads Shared Sub CopyMemory(ByVal Destination() As Byte, ByVal Source As VariantType, ByVal Length As Long)
+    <DllImport("kernel32", EntryPoint:="RtlMoveMemory", SetLastError:=True)> Public Overloads Shared Sub CopyMemory(ByVal Destination() As Byte, ByVal Source As VariantType, ByVal Length As IntPtr)
     End Sub
 End Class

@@ -30,6 +30,7 @@ Public Class Form1
         Dim pName As IntPtr
 
         Dim j As Int32
+        Dim opened As Boolean
 
         Try
 
@@ -43,7 +44,10 @@ Public Class Form1
             ' プリンタデバイスをオープンする
             ' SpoolIO: 1         排他制御をする
             ret = m_objAPI.OpenW(PRINTER_NAME, 1, pBuf)
+            ' The driver reads the DEVMODE during OpenW; GetHdevmode leaves it to the caller to free.
+            Marshal.FreeHGlobal(pBuf)
             If (ret = 0) Then
+                opened = True
                 '*****************************************
                 ' 用紙リストを取得する
                 '*****************************************
@@ -66,8 +70,8 @@ Public Class Form1
                         ' リストボックスのインデックスを表示する
                         Marshal.Copy(pName, dmBuf, 0, 1)
                         ' sCount is UInt32, so sCount = 0 makes sCount - 1 throw
-                        ' OverflowException. The Catch below swallows it with no message and
-                        ' leaves the list empty.
+                        ' OverflowException. The Catch below shows the error and leaves the
+                        ' list empty.
                         For i = 0 To CType((sCount - 1), Int32)
                             ' If codes repeat, the last match wins. If none match, item 0 stays
                             ' selected.
@@ -92,9 +96,8 @@ Public Class Form1
                             index = 0
 
                             For i = 0 To CType((sCount - 1), Int32)
-                                ' ReDim gives sNameSize + 1 bytes. The last byte is never written
-                                ' and stays 0.
-                                ReDim bufName(sNameSize)
+                                ' One name slot of sNameSize bytes.
+                                ReDim bufName(sNameSize - 1)
                                 For j = 0 To CType((sNameSize - 1), Int32)
                                     ' 用紙名バッファを取得する
                                     bufName(j) = bufNameList(index)
@@ -102,7 +105,7 @@ Public Class Form1
                                     index = index + 1
                                 Next j
                                 ' 用紙名を取得する
-                                ddlSource.Items.Add(Encoding.Unicode.GetString(bufName))
+                                ddlSource.Items.Add(Encoding.Unicode.GetString(bufName).TrimEnd(ChrW(0)))
                             Next i
 
                             ' 初期のデータを表示する
@@ -110,15 +113,20 @@ Public Class Form1
                         End If
                     End If
                 End If
-
-                ' Close runs whenever OpenW succeeded, even if a later step failed.
-                ret = m_objAPI.Close()
-                If (ret <> 0) Then
-                    ' エラーを表示する
-                    MessageBox.Show("Devmode API　実行中にエラーが発生しました。", "Program13", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
-                End If
+            End If
+            If (ret <> 0) Then
+                ' エラーを表示する
+                MessageBox.Show("Devmode API　実行中にエラーが発生しました。", "Program13", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If
         Catch ex As Exception
+            ' エラーを表示する
+            MessageBox.Show("Devmode API　実行中にエラーが発生しました。", "Program13", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        Finally
+            ' Close runs whenever OpenW succeeded, even if a later step failed or threw.
+            If opened AndAlso m_objAPI.Close() <> 0 Then
+                ' エラーを表示する
+                MessageBox.Show("Devmode API　実行中にエラーが発生しました。", "Program13", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            End If
         End Try
 
     End Sub
@@ -135,20 +143,23 @@ Public Class Form1
         Dim pSize As Int32
         Const RET_ERR As Int32 = -1
         Dim ret As Int32 = RET_ERR
+        Dim memoryHandle As GCHandle
+        Dim opened As Boolean
 
         Try
             '*****************************************
             ' プリンタをオープンする
             '*****************************************
             If (m_objAPI.OpenW(PRINTER_NAME, 1, pBuf) = 0) Then
+                opened = True
 
                 dmPaper = CType(dmData(ddlSource.SelectedIndex), UInt32)
                 ' The pinned handle keeps dmPaper's 4 bytes at a fixed address while SetData reads
-                ' them. It is freed only after SetData returns.
-                Dim memoryHandle As GCHandle = GCHandle.Alloc(dmPaper, GCHandleType.Pinned)
+                ' them. It is freed in Finally, after SetData returns.
+                memoryHandle = GCHandle.Alloc(dmPaper, GCHandleType.Pinned)
 
                 ' APD_ORD_PAPER_SOURCE   15
-                If (m_objAPI.SetData(15, CType(memoryHandle.AddrOfPinnedObject().ToInt32(), IntPtr), CType(Marshal.SizeOf(dmPaper), UInt32)) = 0) Then
+                If (m_objAPI.SetData(15, memoryHandle.AddrOfPinnedObject(), CType(Marshal.SizeOf(dmPaper), UInt32)) = 0) Then
                     ' DEVMODEを取得する
                     ret = CType(m_objAPI.GetDevmodeW(pBuf, pSize), Int32)
                     ' With pSize = 0 nothing is allocated, ret is not 0, and Finally reports an
@@ -170,22 +181,22 @@ Public Class Form1
                             ' false, which keeps a second message from showing.
                             ret = 0
                         End If
-                        Marshal.FreeCoTaskMem(pBuf)
                     End If
-                End If
-
-                ' メモリバッファを解放する
-                memoryHandle.Free()
-
-                ' プリンタをクローズする
-                If (m_objAPI.Close() <> 0) Then
-                    ' エラーを表示する
-                    MessageBox.Show("Devmode API　実行中にエラーが発生しました。", "Program13", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 End If
             End If
         Catch ex As Exception
             ret = RET_ERR
         Finally
+            Marshal.FreeCoTaskMem(pBuf)
+
+            ' メモリバッファを解放する
+            If memoryHandle.IsAllocated Then memoryHandle.Free()
+
+            ' プリンタをクローズする
+            If opened AndAlso m_objAPI.Close() <> 0 Then
+                ' エラーを表示する
+                MessageBox.Show("Devmode API　実行中にエラーが発生しました。", "Program13", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            End If
             If ret <> 0 Then
                 ' エラーを表示する
                 MessageBox.Show("Devmode API　実行中にエラーが発生しました。", "Program13", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
@@ -266,6 +277,10 @@ Public Class Form1
         intMarginTop = intMarginTop + intFontHeight
         e.Graphics.DrawString("012345678901", fntBarCode, Brushes.Black, intMarginLeft + 11, intMarginTop + 6)
         '【テキスト印字】
+
+        fntText1.Dispose()
+        fntText2.Dispose()
+        fntBarCode.Dispose()
 
         e.HasMorePages = False
 

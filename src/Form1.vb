@@ -119,8 +119,8 @@ Public Class Form1
                            'Allocate memory.
                            ReDim arrByte(numBase)
                            'Acquire address information.
-                           APDDM.CopyMemory(arrByte, BasePoint, pdwSize)
-                           APDDM.CopyMemory(ValByte, addrData, dataSize)
+                           APDDM.CopyMemory(arrByte, BasePoint, New IntPtr(pdwSize))
+                           APDDM.CopyMemory(ValByte, addrData, New IntPtr(dataSize))
                            ' Scans every entry and keeps the last index whose value equals the
                            ' current bin; with no match, SourceIndex stays 0, so the first name
                            ' is selected.
@@ -133,8 +133,8 @@ Public Class Form1
                            'Allocate memory.
                            ReDim arrInt16(numBase)
                            'Acquire address information.
-                           APDDM.CopyMemory(arrInt16, BasePoint, pdwSize)
-                           APDDM.CopyMemory(ValMem, addrData, dataSize)
+                           APDDM.CopyMemory(arrInt16, BasePoint, New IntPtr(pdwSize))
+                           APDDM.CopyMemory(ValMem, addrData, New IntPtr(dataSize))
                            For i = 0 To numBase - 1
                                If ValMem(0) = arrInt16(i) Then
                                    SourceIndex = i
@@ -144,8 +144,8 @@ Public Class Form1
                            'Allocate memory.
                            ReDim arrInt32(numBase)
                            'Acquire address information.
-                           APDDM.CopyMemory(arrInt32, BasePoint, pdwSize)
-                           APDDM.CopyMemory(ValInt, addrData, dataSize)
+                           APDDM.CopyMemory(arrInt32, BasePoint, New IntPtr(pdwSize))
+                           APDDM.CopyMemory(ValInt, addrData, New IntPtr(dataSize))
                            For i = 0 To numBase - 1
                                If ValInt(0) = arrInt32(i) Then
                                    SourceIndex = i
@@ -161,14 +161,13 @@ Public Class Form1
 
                    If varDataSize = 48 Then
                        For i = 0 To numBase - 1
-                           ReDim bytData(48)
+                           ReDim bytData(47)
                            ' Slot i starts i times 48 bytes after the first name; for example,
                            ' the third name (i = 2) begins 96 bytes past pdwParam.
-                           APDDM.CopyMemory(bytData, New IntPtr(pdwParam + i * varDataSize), varDataSize)
+                           APDDM.CopyMemory(bytData, New IntPtr(pdwParam + i * varDataSize), New IntPtr(varDataSize))
                            ' Decodes the whole slot as UTF-16, so a 48-byte slot holds up to 24
-                           ' characters, and any trailing zero bytes are decoded along with the
-                           ' name.
-                           ddlSource.Items.Add(System.Text.Encoding.Unicode.GetString(bytData))
+                           ' characters; the zero characters that pad the name are trimmed.
+                           ddlSource.Items.Add(System.Text.Encoding.Unicode.GetString(bytData).TrimEnd(ChrW(0)))
                        Next
                        'current source setting
                        ddlSource.SelectedIndex = SourceIndex
@@ -182,8 +181,9 @@ Public Class Form1
                'API close
                If hDev.ToInt32 > 0 Then
                    ' Runs on success and on failure alike, so the driver handle is released
-                   ' either way; the close result replaces nRet before the check below.
-                   nRet = APDDM.APDDM_Close(hDev)
+                   ' either way; the close result counts only when nothing failed before it.
+                   Dim closeRet As Long = APDDM.APDDM_Close(hDev)
+                   If nRet = APDDM.SUCCESS Then nRet = closeRet
                    hDev = New IntPtr()
                End If
 
@@ -204,6 +204,7 @@ Public Class Form1
            Dim hDev As IntPtr
            Dim nRet As Long
            Dim nSize As Integer
+           Dim sDev As IntPtr
 
            Try
 
@@ -227,12 +228,11 @@ Public Class Form1
                    ' whatever width type reported.
                    If nRet = APDDM.SUCCESS Then
                        'acquire information in the range of the DEVMODE
-                       Dim sDev As IntPtr = New IntPtr()
                        ' The first call passes a zero pointer to learn the DEVMODE size in nSize;
                        ' the second call fills a buffer of that size.
                        APDDM.APDDM_GetDevModeW(hDev, sDev, nSize)
                        If (nSize <> 0) Then
-                           ' Unmanaged buffer allocated here and freed after printing; a zero
+                           ' Unmanaged buffer allocated here and freed in Finally; a zero
                            ' size skips both the allocation and the print.
                            sDev = Marshal.AllocCoTaskMem(nSize)
                            nRet = APDDM.APDDM_GetDevModeW(hDev, sDev, nSize)
@@ -250,20 +250,21 @@ Public Class Form1
                                'print
                                pdPrint.Print()
 
+                               ' Print has returned by this point, because it runs the PrintPage
+                               ' handler synchronously.
+                               pdPrint.Dispose()
                            End If
-                           ' Print has returned by this point, because it runs the PrintPage
-                           ' handler synchronously, so the DEVMODE buffer can be released.
-                           pdPrint.Dispose()
-                           Marshal.FreeCoTaskMem(sDev)
                        End If
                    End If
                End If
            Catch ex As Exception
                nRet = -1
            Finally
+               Marshal.FreeCoTaskMem(sDev)
                'API close
                If hDev.ToInt32 > 0 Then
-                   nRet = APDDM.APDDM_Close(hDev)
+                   Dim closeRet As Long = APDDM.APDDM_Close(hDev)
+                   If nRet = APDDM.SUCCESS Then nRet = closeRet
                    hDev = New IntPtr()
                End If
 
@@ -370,6 +371,10 @@ Public Class Form1
                ' Advances the row counter so the next pair lands one line height lower.
                byCount += 1
            Next itemIndex
+
+           fntSmall.Dispose()
+           fntBig.Dispose()
+           ctrlChar.Dispose()
        End Sub
 
        ''' <summary>Process that occurs when the button is pressed</summary>

@@ -162,7 +162,7 @@ static int load_printer(const char *name, Session *s)
         }
     }
     fclose(f);
-    if (found != 1 || !have_current || find_value(s, current) < 0)
+    if (found != 1 || !have_current || (s->count && find_value(s, current) < 0))
         return ERR_PRINTER;
     put_value(s->current, s->width, current);
     return SUCCESS;

@@ -84,13 +84,15 @@ Public Class Form1Tests
                      Assert.Equal({"Roll Paper", "Slip", "Validation"}, SourceNames(form))
                      Assert.Equal(1, Find(Of ComboBox)(form, "ddlSource").SelectedIndex)
                  End Sub)
+        ' The DEVMODE given to APDDM_OpenW has the wide-character layout of 220 bytes.
+        Assert.Equal(220, Runtime.InteropServices.Marshal.SizeOf(GetType(APDDM.LPDEVMODEW)))
     End Sub
 
     ''' <summary>
     ''' Under Mono, Print stops when the printer name is given to PrinterSettings (a
     ''' NullReferenceException in PrintingServicesUnix.LoadPrinterSettings), after the chosen source
     ''' was set on the driver's handle, which the stand-in writes to EAPDM32_LOG; Form1's Finally
-    ''' then closes the handle, so no message is shown.
+    ''' then closes the handle and shows the error.
     ''' </summary>
     <Theory>
     <InlineData(1)>
@@ -104,7 +106,7 @@ Public Class Form1Tests
             WithForm(Sub(form)
                          form.Show()
                          Find(Of ComboBox)(form, "ddlSource").SelectedIndex = 2
-                         Assert.Empty(MessagesWhile(AddressOf Find(Of Button)(form, "cmdPrint").PerformClick))
+                         Assert.Equal({ERROR_MESSAGE}, MessagesWhile(AddressOf Find(Of Button)(form, "cmdPrint").PerformClick))
                          Dim document = DirectCast(GetType(Form1).GetProperty("pdPrint", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form), PrintDocument)
                          Assert.Equal(printerName, document.PrinterSettings.PrinterName)
                      End Sub)
@@ -144,6 +146,17 @@ Public Class Form1Tests
         WithForm(Sub(form)
                      Assert.Equal({ERROR_MESSAGE}, MessagesWhile(AddressOf form.Show))
                      Assert.Empty(SourceNames(form))
+                 End Sub)
+    End Sub
+
+    ''' <summary>A failure after the printer was opened is shown, though the handle then closes well.</summary>
+    <Fact>
+    Public Sub LoadAndPrint_WithNoSources_ShowTheError()
+        File.WriteAllText(listPath, "[" & printerName & "]" & vbLf & "width=2" & vbLf & "current=0" & vbLf)
+        Environment.SetEnvironmentVariable("EAPDM32_PRINTERS", listPath)
+        WithForm(Sub(form)
+                     Assert.Equal({ERROR_MESSAGE}, MessagesWhile(AddressOf form.Show))
+                     Assert.Equal({ERROR_MESSAGE}, MessagesWhile(AddressOf Find(Of Button)(form, "cmdPrint").PerformClick))
                  End Sub)
     End Sub
 
