@@ -73,8 +73,8 @@ Public Class Form1
 
            ' Buffers that receive the current bin value; only element 0 is compared against the
            ' range entries.
-           Dim ValMem(1) As Int16
-           Dim ValInt(1) As Int32
+           Dim ValInt16(1) As Int16
+           Dim ValInt32(1) As Int32
            Dim ValByte(1) As Byte
 
            Dim numBase As Integer
@@ -134,9 +134,9 @@ Public Class Form1
                            ReDim arrInt16(numBase)
                            'Acquire address information.
                            APDDM.CopyMemory(arrInt16, BasePoint, New IntPtr(pdwSize))
-                           APDDM.CopyMemory(ValMem, addrData, New IntPtr(dataSize))
+                           APDDM.CopyMemory(ValInt16, addrData, New IntPtr(dataSize))
                            For i = 0 To numBase - 1
-                               If ValMem(0) = arrInt16(i) Then
+                               If ValInt16(0) = arrInt16(i) Then
                                    SourceIndex = i
                                End If
                            Next i
@@ -145,9 +145,9 @@ Public Class Form1
                            ReDim arrInt32(numBase)
                            'Acquire address information.
                            APDDM.CopyMemory(arrInt32, BasePoint, New IntPtr(pdwSize))
-                           APDDM.CopyMemory(ValInt, addrData, New IntPtr(dataSize))
+                           APDDM.CopyMemory(ValInt32, addrData, New IntPtr(dataSize))
                            For i = 0 To numBase - 1
-                               If ValInt(0) = arrInt32(i) Then
+                               If ValInt32(0) = arrInt32(i) Then
                                    SourceIndex = i
                                End If
                            Next i
@@ -290,12 +290,12 @@ Public Class Form1
            Dim fntBig As New Font("Microsoft Sans Serif", 14, FontStyle.Bold)
 
            ' One-point font, so the marker letters take almost no room beside the header text.
-           Dim ctrlChar As New Font("Arial", 1)
+           Dim fntCtrl As New Font("Arial", 1)
 
            Dim height As Integer
-           Dim byCount As Integer
+           Dim row As Integer
            Dim itemIndex As Integer
-           Dim pX As Integer
+           Dim offsetY As Integer
 
            arList.Add("123xxstreet,xxxcity,xxxxstate")
            arList.Add("TEL 9999-99-9999     C#2")
@@ -326,29 +326,29 @@ Public Class Form1
            arList.Add("$40.00")
 
            'substitute control character.
-           For byCount = 0 To 2
+           For row = 0 To 2
                ' Header rows are one line height plus 4 units apart; with a line height of 16,
                ' rows start at 1, 21 and 41, and the text sits 4 units below each marker.
-               height = CInt(1 + byCount * fntSmall.GetHeight(e.Graphics) + byCount * 4)
+               height = CInt(1 + row * fntSmall.GetHeight(e.Graphics) + row * 4)
 
-               If byCount = 0 Then     '1st line
+               If row = 0 Then     '1st line
                    'alignment left
-                   e.Graphics.DrawString(CTRL_LEFT, ctrlChar, Brushes.Black, 10, height)
+                   e.Graphics.DrawString(CTRL_LEFT, fntCtrl, Brushes.Black, 10, height)
                Else      '2nd line and after
                    'alignment right
-                   e.Graphics.DrawString(CTRL_RIGHT, ctrlChar, Brushes.Black, 10, height)
+                   e.Graphics.DrawString(CTRL_RIGHT, fntCtrl, Brushes.Black, 10, height)
                End If
 
-               e.Graphics.DrawString(CStr(arList.Item(byCount)), fntSmall, Brushes.Black, 10, height + 4)
-           Next byCount
+               e.Graphics.DrawString(CStr(arList.Item(row)), fntSmall, Brushes.Black, 10, height + 4)
+           Next row
 
-           ' Walks the 11 label and amount pairs at indexes 3, 5, through 23; byCount carries on
+           ' Walks the 11 label and amount pairs at indexes 3, 5, through 23; row carries on
            ' from 3 after the header loop, so item rows continue below the headers, offset by 30
            ' instead of 1.
            For itemIndex = 3 To 24 Step 2
-               ' pX is 0 until the Total row has been drawn and 10 afterwards, which pushes the
+               ' offsetY is 0 until the Total row has been drawn and 10 afterwards, which pushes the
                ' payment and change rows down to clear the bigger font.
-               height = CInt(30 + byCount * fntSmall.GetHeight(e.Graphics) + pX)
+               height = CInt(30 + row * fntSmall.GetHeight(e.Graphics) + offsetY)
                Dim pointX As Single = e.PageBounds.Width - 35
                ' Right-aligns the amount by subtracting its measured width from a right edge 35
                ' units inside the page width.
@@ -357,24 +357,24 @@ Public Class Form1
                ' Index 19 is the Total pair, drawn in the big bold font with a rule above it.
                If itemIndex = 19 Then
                    'total amount
-                   height = CInt(30 + byCount * fntSmall.GetHeight(e.Graphics) + 4)
+                   height = CInt(30 + row * fntSmall.GetHeight(e.Graphics) + 4)
                    ' The rule spans a fixed 10 to 275 units, independent of the page width used
                    ' to place the amounts.
                    e.Graphics.DrawLine(Pens.Black, New Point(10, height), New Point(275, height))
                    e.Graphics.DrawString(CStr(arList.Item(itemIndex)), fntBig, Brushes.Black, 10, height)
                    e.Graphics.DrawString(CStr(arList.Item(itemIndex + 1)), fntBig, Brushes.Black, CSng(e.PageBounds.Width - 35 - e.Graphics.MeasureString(arList.Item(itemIndex + 1).ToString().Trim(), fntBig).Width), height)
-                   pX = 10
+                   offsetY = 10
                Else
                    e.Graphics.DrawString(CStr(arList.Item(itemIndex)), fntSmall, Brushes.Black, 10, height)
                    e.Graphics.DrawString(CStr(arList.Item(itemIndex + 1)), fntSmall, Brushes.Black, lineX, height)
                End If
                ' Advances the row counter so the next pair lands one line height lower.
-               byCount += 1
+               row += 1
            Next itemIndex
 
            fntSmall.Dispose()
            fntBig.Dispose()
-           ctrlChar.Dispose()
+           fntCtrl.Dispose()
        End Sub
 
        ''' <summary>Process that occurs when the button is pressed</summary>
