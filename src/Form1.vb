@@ -188,7 +188,7 @@ Public Class Form1
                End If
 
                'exception
-               If (nRet <> 0) Then
+               If (nRet <> APDDM.SUCCESS) Then
                    MsgBox("Error occurred in Devmode API.", MsgBoxStyle.DefaultButton1, Nothing)
                End If
            End Try
@@ -269,7 +269,7 @@ Public Class Form1
                End If
 
                'display error
-               If (nRet <> 0) Then
+               If (nRet <> APDDM.SUCCESS) Then
                    MsgBox("Error occurred in Devmode API.", MsgBoxStyle.DefaultButton1, Nothing)
                End If
            End Try
@@ -362,7 +362,7 @@ Public Class Form1
                    ' to place the amounts.
                    e.Graphics.DrawLine(Pens.Black, New Point(10, height), New Point(275, height))
                    e.Graphics.DrawString(CStr(arList.Item(itemIndex)), fntBig, Brushes.Black, 10, height)
-                   e.Graphics.DrawString(CStr(arList.Item(itemIndex + 1)), fntBig, Brushes.Black, CSng(e.PageBounds.Width - 35 - e.Graphics.MeasureString(arList.Item(itemIndex + 1).ToString().Trim(), fntBig).Width), height)
+                   e.Graphics.DrawString(CStr(arList.Item(itemIndex + 1)), fntBig, Brushes.Black, e.PageBounds.Width - 35 - e.Graphics.MeasureString(arList.Item(itemIndex + 1).ToString().Trim(), fntBig).Width, height)
                    offsetY = 10
                Else
                    e.Graphics.DrawString(CStr(arList.Item(itemIndex)), fntSmall, Brushes.Black, 10, height)
