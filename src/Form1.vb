@@ -1,6 +1,6 @@
 ' Reads the paper-bin setting of the named receipt printer through the APDDM driver API, lists the
 ' bin names in ddlSource with the current bin selected, and prints a sample receipt on the bin the
-' user picks. Form1_Load fills the shared field type and one of arrByte, arrInt16 or arrInt32 with
+' user picks. Form1_Load fills the form's field type and one of arrByte, arrInt16 or arrInt32 with
 ' the raw bin values. cmdPrint_Click later reads the value at the combo box's selected index from
 ' that same array, so Load must succeed before printing can work. cmdPrint_Click writes the value
 ' into a driver DEVMODE, hands it to a PrintDocument and calls Print, which raises PrintPage and
@@ -275,7 +275,7 @@ Public Class Form1
            End Try
        End Sub
 
-       ''' <summary>occurringProcess to perform when printing</summary>
+       ''' <summary>Process that occurs when printing</summary>
        ''' <param name="sender">EventSender object</param>
        ''' <param name="e">Event object</param>
        ''' <remarks>Prints determined data.</remarks>

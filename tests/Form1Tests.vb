@@ -1,4 +1,4 @@
-' Runs the jobs of Form1 under Mono against the printer driver stand-in (stubs/eapdm32.c), which reads
+' Runs Form1 under Mono against the printer driver stand-in (stubs/eapdm32.c), which reads
 ' the printer list that EAPDM32_PRINTERS names. Each test drives the form on a thread of its own and
 ' fails, rather than hangs, when it does not finish in time.
 Public Class Form1Tests
